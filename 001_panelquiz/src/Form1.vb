@@ -15,6 +15,15 @@ Public Class Form1
         AddHandler Me.Load, AddressOf Form1_Load
     End Sub
 
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
+
+        ' 20 pieces of 60x50 in 5 columns and 4 rows tile the 300x200 photo.
+        For i As Integer = 0 To 19
+            rect(i) = New System.Drawing.Rectangle((i Mod 5) * 60, (i \ 5) * 50, 60, 50)
+        Next
+
+    End Sub
+
     Private Sub Form1_Paint(ByVal sender As System.Object, _
     ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
 

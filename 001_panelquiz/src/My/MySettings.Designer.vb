@@ -32,4 +32,14 @@ Namespace My
             End Get
         End Property
     End Class
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
+    Friend Module MySettingsProperty
+
+        Friend ReadOnly Property Settings() As Global.panelquiz.My.MySettings
+            Get
+                Return Global.panelquiz.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace
