@@ -1,0 +1,62 @@
+Public Class ReadingTests
+
+    ' Subject, author, replies, views and last message of each topic that DisplayPosts lists.
+    Friend Shared Function Topics(ByVal intFaqID As Integer) As List(Of String())
+        Return Regex.Matches(GetPage("DisplayPosts.aspx?faqid=" & intFaqID), "<td><a href='DisplayThreads\.aspx\?faqid=" & intFaqID & "&postid=(\d+)'>([^<]*)</a></td><td>([^<]*)</td><td>(\d+)</td><td>(\d+)</td><td>([^<]*)</td>").Cast(Of Match)().Select(Function(m) m.Groups.Cast(Of Group)().Skip(1).Select(Function(g) g.Value).ToArray()).ToList()
+    End Function
+
+    ' Author, subject and reply link ids of each message that DisplayThreads shows.
+    Friend Shared Function Messages(ByVal strHtml As String) As List(Of String())
+        Return Regex.Matches(strHtml, "<td>([^<]*)<br>\s*登録: [^<]+<br>\s*投稿数: \d+</td><td><b>([^<]*)</b> \([^<]+\)<br>\s*[^<]*<br>\s*<a href='AddReply\.aspx\?FaqID=(\d+)&PostID=(\d+)&ThreadID=(\d+)'>").Cast(Of Match)().Select(Function(m) m.Groups.Cast(Of Group)().Skip(1).Select(Function(g) g.Value).ToArray()).ToList()
+    End Function
+
+    Friend Shared Function Reply(ByVal strEmail As String, ByVal message As String()) As (Url As String, Html As String)
+        Return Submit(String.Format("AddReply.aspx?FaqID={0}&PostID={1}&ThreadID={2}", message(2), message(3), message(4)), "btnPost", "txtEmail", strEmail, "txtPassword", "pw", "ftbMessage", "返信の本文")
+    End Function
+
+    <Fact>
+    Public Sub DisplayPostsListsTopicsLatestActiveFirst()
+        Dim strEmail As String = NewUser(True)
+        Dim strName As String = strEmail.Split("@"c)(0)
+        Dim first As (Url As String, Html As String) = PostTopic(4, strEmail, "pw", "先 " & strName)
+        PostTopic(4, strEmail, "pw", "後 " & strName)
+        ' Dates are kept to the second: the reply comes a second after the second topic.
+        Threading.Thread.Sleep(1100)
+        Dim strPostID As String = Topics(4).First(Function(t) t(1) = "先 " & strName)(0)
+        Reply(strEmail, Messages(GetPage("DisplayThreads.aspx?faqid=4&postid=" & strPostID))(0))
+        Dim rows As List(Of String()) = Topics(4)
+        Assert.Equal({strPostID, "先 " & strName, strName, "1", "2"}, rows(0).Take(5))
+        Assert.Equal({"後 " & strName, strName, "0", "0"}, rows(1).Skip(1).Take(4))
+        Assert.Matches("^\d{4}/\d\d/\d\d \d+:\d\d:\d\d by " & strName & "$", rows(0)(5))
+    End Sub
+
+    <Fact>
+    Public Sub DisplayThreadsShowsTheMessagesInOrderAndCountsEachVisit()
+        Dim strEmail As String = NewUser(True)
+        Dim strName As String = strEmail.Split("@"c)(0)
+        PostTopic(5, strEmail, "pw", "読む " & strName)
+        Dim topic As String() = Topics(5).First(Function(t) t(1) = "読む " & strName)
+        Dim strPage As String = "DisplayThreads.aspx?faqid=5&postid=" & topic(0)
+        Reply(strEmail, Messages(GetPage(strPage))(0))
+        Dim intViews As Integer = CInt(Topics(5).First(Function(t) t(0) = topic(0))(4))
+        Dim strHtml As String = GetPage(strPage)
+        Assert.Contains("<h2>読む " & strName & "</h2>", strHtml)
+        Dim rows As List(Of String()) = Messages(strHtml)
+        Assert.Equal({"読む " & strName, "RE: 読む " & strName}, rows.Select(Function(r) r(1)))
+        For Each r As String() In rows
+            Assert.Equal({strName, "5", topic(0)}, {r(0), r(2), r(3)})
+        Next
+        Assert.True(CInt(rows(0)(4)) < CInt(rows(1)(4)))
+        Assert.Equal(CStr(intViews + 1), Topics(5).First(Function(t) t(0) = topic(0))(4))
+    End Sub
+
+    <Theory>
+    <InlineData("DisplayPosts.aspx")>
+    <InlineData("DisplayThreads.aspx?faqid=1&postid=x")>
+    Public Sub ABadIdLandsOnDisplayFaqs(ByVal strPage As String)
+        Using response As Net.WebResponse = Net.WebRequest.Create(Root & strPage).GetResponse()
+            Assert.Equal(Root & "DisplayFaqs.aspx", response.ResponseUri.ToString())
+        End Using
+    End Sub
+
+End Class
