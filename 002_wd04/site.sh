@@ -24,6 +24,7 @@ http {
   server {
     listen 127.0.0.1:8080;
     root $here/src;
+    charset utf-8;
     location = / { rewrite ^ /DisplayFaqs.aspx last; }
     location / {
       fastcgi_pass 127.0.0.1:9080;
