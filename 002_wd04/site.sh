@@ -6,13 +6,15 @@ cd "$(dirname "$0")"
 here=$PWD
 run=$here/run
 stop() {
-  for p in "$run"/*.pid; do [ -f "$p" ] && kill "$(cat "$p")" 2>/dev/null; rm -f "$p"; done
-  return 0
+  for p in "$run"/*.pid; do
+    [ -f "$p" ] && { kill "$(cat "$p")" 2>/dev/null || true; rm -f "$p"; killed=1; }
+  done
+  [ -z "${killed:-}" ] || sleep 1
 }
 stop
 [ "${1:-start}" = stop ] && exit 0
 mkdir -p "$run"
-dotnet build src -nologo -v q
+dotnet build src -nologo -v q -clp:ErrorsOnly
 [ -f src/App_Data/faq.db ] || sqlite3 src/App_Data/faq.db < src/App_Data/schema.sql
 cat > "$run/nginx.conf" <<CONF
 daemon on;
