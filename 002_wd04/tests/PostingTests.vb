@@ -19,21 +19,18 @@ Public Class PostingTests
 
     <Fact>
     Public Sub AReplyShowsWithReAndMovesTheCounts()
-        Dim strEmail As String = NewUser(True)
-        Dim strName As String = strEmail.Split("@"c)(0)
-        PostTopic(3, strEmail, "pw", "質問 " & strName)
-        Dim strPostID As String = ReadingTests.Topics(3).First(Function(t) t(1) = "質問 " & strName)(0)
-        Dim message As String() = ReadingTests.Messages(GetPage("DisplayThreads.aspx?faqid=3&postid=" & strPostID))(0)
-        Dim strForm As String = GetPage(String.Format("AddReply.aspx?FaqID=3&PostID={0}&ThreadID={1}", strPostID, message(4)))
-        Assert.Contains("value=""RE: 質問 " & strName & """", strForm)
-        Assert.Contains("<span id=""lblBody"">質問 " & strName & " の本文</span>", strForm)
+        Dim topic As (Email As String, Name As String, Subject As String, PostID As String) = ReadingTests.NewTopic(3, "質問")
+        Dim message As String() = ReadingTests.Messages(GetPage("DisplayThreads.aspx?faqid=3&postid=" & topic.PostID))(0)
+        Dim strForm As String = GetPage(String.Format("AddReply.aspx?FaqID=3&PostID={0}&ThreadID={1}", topic.PostID, message(4)))
+        Assert.Contains("value=""RE: " & topic.Subject & """", strForm)
+        Assert.Contains("<span id=""lblBody"">" & topic.Subject & " の本文</span>", strForm)
         Dim intReplies As Integer = CInt(Category(3).Groups(2).Value)
-        Dim result As (Url As String, Html As String) = ReadingTests.Reply(strEmail, message)
-        Assert.Equal(Root & "DisplayThreads.aspx?faqid=3&postid=" & strPostID, result.Url)
-        Assert.Equal("RE: 質問 " & strName, ReadingTests.Messages(result.Html)(1)(1))
-        Assert.Equal("1", ReadingTests.Topics(3).First(Function(t) t(0) = strPostID)(3))
+        Dim result As (Url As String, Html As String) = ReadingTests.Reply(topic.Email, message)
+        Assert.Equal(Root & "DisplayThreads.aspx?faqid=3&postid=" & topic.PostID, result.Url)
+        Assert.Equal("RE: " & topic.Subject, ReadingTests.Messages(result.Html)(1)(1))
+        Assert.Equal("1", ReadingTests.Topics(3).First(Function(t) t(0) = topic.PostID)(3))
         Assert.Equal(CStr(intReplies + 1), Category(3).Groups(2).Value)
-        Assert.Equal(2L, Scalar("SELECT TotalPosts FROM tblUsers WHERE ScreenName = @p0", strName))
+        Assert.Equal(2L, Scalar("SELECT TotalPosts FROM tblUsers WHERE ScreenName = @p0", topic.Name))
     End Sub
 
     <Theory>

@@ -14,40 +14,43 @@ Public Class ReadingTests
         Return Submit(String.Format("AddReply.aspx?FaqID={0}&PostID={1}&ThreadID={2}", message(2), message(3), message(4)), "btnPost", "txtEmail", strEmail, "txtPassword", "pw", "ftbMessage", "返信の本文")
     End Function
 
-    <Fact>
-    Public Sub DisplayPostsListsTopicsLatestActiveFirst()
+    ' A new confirmed user starts the topic "word name" through AddPost.
+    Friend Shared Function NewTopic(ByVal intFaqID As Integer, ByVal strWord As String) As (Email As String, Name As String, Subject As String, PostID As String)
         Dim strEmail As String = NewUser(True)
         Dim strName As String = strEmail.Split("@"c)(0)
-        Dim first As (Url As String, Html As String) = PostTopic(4, strEmail, "pw", "先 " & strName)
-        PostTopic(4, strEmail, "pw", "後 " & strName)
+        Dim strSubject As String = strWord & " " & strName
+        PostTopic(intFaqID, strEmail, "pw", strSubject)
+        Return (strEmail, strName, strSubject, Topics(intFaqID).First(Function(t) t(1) = strSubject)(0))
+    End Function
+
+    <Fact>
+    Public Sub DisplayPostsListsTopicsLatestActiveFirst()
+        Dim first As (Email As String, Name As String, Subject As String, PostID As String) = NewTopic(4, "先")
+        PostTopic(4, first.Email, "pw", "後 " & first.Name)
         ' Dates are kept to the second: the reply comes a second after the second topic.
         Threading.Thread.Sleep(1100)
-        Dim strPostID As String = Topics(4).First(Function(t) t(1) = "先 " & strName)(0)
-        Reply(strEmail, Messages(GetPage("DisplayThreads.aspx?faqid=4&postid=" & strPostID))(0))
+        Reply(first.Email, Messages(GetPage("DisplayThreads.aspx?faqid=4&postid=" & first.PostID))(0))
         Dim rows As List(Of String()) = Topics(4)
-        Assert.Equal({strPostID, "先 " & strName, strName, "1", "2"}, rows(0).Take(5))
-        Assert.Equal({"後 " & strName, strName, "0", "0"}, rows(1).Skip(1).Take(4))
-        Assert.Matches("^\d{4}/\d\d/\d\d \d+:\d\d:\d\d by " & strName & "$", rows(0)(5))
+        Assert.Equal({first.PostID, first.Subject, first.Name, "1", "2"}, rows(0).Take(5))
+        Assert.Equal({"後 " & first.Name, first.Name, "0", "0"}, rows(1).Skip(1).Take(4))
+        Assert.Matches("^\d{4}/\d\d/\d\d \d+:\d\d:\d\d by " & first.Name & "$", rows(0)(5))
     End Sub
 
     <Fact>
     Public Sub DisplayThreadsShowsTheMessagesInOrderAndCountsEachVisit()
-        Dim strEmail As String = NewUser(True)
-        Dim strName As String = strEmail.Split("@"c)(0)
-        PostTopic(5, strEmail, "pw", "読む " & strName)
-        Dim topic As String() = Topics(5).First(Function(t) t(1) = "読む " & strName)
-        Dim strPage As String = "DisplayThreads.aspx?faqid=5&postid=" & topic(0)
-        Reply(strEmail, Messages(GetPage(strPage))(0))
-        Dim intViews As Integer = CInt(Topics(5).First(Function(t) t(0) = topic(0))(4))
+        Dim topic As (Email As String, Name As String, Subject As String, PostID As String) = NewTopic(5, "読む")
+        Dim strPage As String = "DisplayThreads.aspx?faqid=5&postid=" & topic.PostID
+        Reply(topic.Email, Messages(GetPage(strPage))(0))
+        Dim intViews As Integer = CInt(Topics(5).First(Function(t) t(0) = topic.PostID)(4))
         Dim strHtml As String = GetPage(strPage)
-        Assert.Contains("<h2>読む " & strName & "</h2>", strHtml)
+        Assert.Contains("<h2>" & topic.Subject & "</h2>", strHtml)
         Dim rows As List(Of String()) = Messages(strHtml)
-        Assert.Equal({"読む " & strName, "RE: 読む " & strName}, rows.Select(Function(r) r(1)))
+        Assert.Equal({topic.Subject, "RE: " & topic.Subject}, rows.Select(Function(r) r(1)))
         For Each r As String() In rows
-            Assert.Equal({strName, "5", topic(0)}, {r(0), r(2), r(3)})
+            Assert.Equal({topic.Name, "5", topic.PostID}, {r(0), r(2), r(3)})
         Next
         Assert.True(CInt(rows(0)(4)) < CInt(rows(1)(4)))
-        Assert.Equal(CStr(intViews + 1), Topics(5).First(Function(t) t(0) = topic(0))(4))
+        Assert.Equal(CStr(intViews + 1), Topics(5).First(Function(t) t(0) = topic.PostID)(4))
     End Sub
 
     <Theory>
