@@ -38,8 +38,8 @@ Public Class Form1
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
 
-        ' Next excludes its upper bound, so pos is 0 to 18.
-        pos = CByte(rnd.Next(0, 19))
+        ' Next excludes its upper bound, so pos is 0 to 19.
+        pos = CByte(rnd.Next(0, 20))
         timecount += 1
         Button1.Text = CStr(timecount)
         Me.Refresh()

@@ -77,6 +77,7 @@ Public Class AddPost
 	End Sub
 
 	Private Sub btnPost_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPost.Click
+		If Not Page.IsValid Then Exit Sub
 
 		Dim strEmail As String = txtEmail.Text
 		Dim strPassword As String = txtPassword.Text
@@ -104,7 +105,7 @@ Public Class AddPost
 		If strDBPassword = String.Empty Then
 			lblMessage.Text = "メールアドレス未登録または未承認です！"
 			Exit Sub
-		ElseIf strDBPassword <> strPassword Then	'if the password is wrong
+		ElseIf Not VerifyPassword(strPassword, strDBPassword) Then	'if the password is wrong
 			lblMessage.Text = "パスワードが不一致です！"
 			Exit Sub
 		End If

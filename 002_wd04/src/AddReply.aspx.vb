@@ -106,7 +106,7 @@ Public Class AddReply
             If drReader.Read Then
                 lblPostedBy.Text = String.Format("{0} on {1:g}", Server.HtmlEncode(drReader("ScreenName")), drReader("ThreadDate"))
                 lblSubject.Text = Server.HtmlEncode(drReader("Subject"))
-                lblBody.Text = drReader("Body")
+                lblBody.Text = Server.HtmlEncode(drReader("Body"))
 
                 'PREFIX "RE: " IF ORIGINAL SUBJECT IS NOT ALREADY PREFIXED WITH "RE: "
                 Dim strOriginalSubject As String
@@ -141,6 +141,7 @@ Public Class AddReply
 
     'POST REPLY IF AUTHORIZED: UPDATE TOTALTHREADS(POST).TOTALREPLIES(THREAD).LASTTHREADID(POST).USER.LASTLOGIN.LASTACTIVITY.TOTALPOSTS(USER)
     Private Sub btnPost_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPost.Click
+        If Not Page.IsValid Then Exit Sub
         Dim strEmail As String, strPassword As String, strPasswordInDB As String
         Dim intUserID As Integer
         Dim strSubject As String, strBody As String
@@ -157,7 +158,7 @@ Public Class AddReply
         If strPasswordInDB = String.Empty Then
             lblMessage.Text = "メールアドレスが未登録または未承認です！"
             Exit Sub
-        ElseIf Not strPassword.Equals(strPasswordInDB) Then
+        ElseIf Not VerifyPassword(strPassword, strPasswordInDB) Then
             lblMessage.Text = "パスワードが不一致です！"
             Exit Sub
         Else

@@ -49,6 +49,7 @@ Public Class AddUser
 	End Sub
 
 	Private Sub btnRegister_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRegister.Click
+		If Not Page.IsValid Then Exit Sub
 		Dim intRowCount As Integer
 		Dim strHandleName As String = txtHandleName.Text
 		Dim strEmailAddress As String = txtEmail.Text
@@ -61,7 +62,9 @@ Public Class AddUser
 			Dim intUserID As Integer
 			Dim dtmDateCreated As DateTime
 			dtmDateCreated = DateTime.Now.AddHours(mintTimeZoneOffset)
-			intUserID = InsertUsers(strUserName, strHandleName, strPassword, strEmailAddress, dtmDateCreated)
+			' Only the mailed link carries this key, so only the mail's reader can confirm the user.
+			Dim strConfirmKey As String = Guid.NewGuid().ToString("N")
+			intUserID = InsertUsers(strUserName, strHandleName, strPassword, strEmailAddress, dtmDateCreated, strConfirmKey)
 
 			Dim strMessage As String
 			Dim strEmailFrom As String, strEmailTo As String, strEmailBCC As String, strEmailSubject As String
@@ -75,7 +78,7 @@ Public Class AddUser
 			strEmailBody = "下記URLをクリックして確認のメールを受信したことを" & vbNewLine
 			strEmailBody &= "通知してください." & vbNewLine
 			strEmailBody &= "↓↓↓" & vbNewLine
-			strEmailBody &= String.Format("{0}ConfirmUser.aspx?UserID={1}", mstrDomainName, intUserID)
+			strEmailBody &= String.Format("{0}ConfirmUser.aspx?UserID={1}&Key={2}", mstrDomainName, intUserID, strConfirmKey)
 			SendMail(strEmailFrom, strEmailTo, strEmailBCC, strEmailSubject, strEmailBody, strEmailServer)
 
 			strMessage = "ユーザー情報をデータベースに登録しました！<br><br>"
@@ -94,14 +97,15 @@ Public Class AddUser
 								ByVal strScreenName As String, _
 								ByVal strPassword As String, _
 								ByVal strEmail As String, _
-								ByVal dtmDateCreated As DateTime) As Integer
+								ByVal dtmDateCreated As DateTime, _
+								ByVal strConfirmKey As String) As Integer
 
 		Dim strQuery As String, strQueryID As String
 		Dim intRowsAffected, intNewID As Integer
 
 		'Initialize insert statement
-		strQuery = "INSERT INTO tblUsers ( [UserName], [ScreenName], [Password], [Email], [DateCreated] ) " & _
-				   "VALUES (@UserName, @ScreenName, @Password, @Email, @DateCreated)"
+		strQuery = "INSERT INTO tblUsers ( [UserName], [ScreenName], [Password], [Email], [DateCreated], [ConfirmKey] ) " & _
+				   "VALUES (@UserName, @ScreenName, @Password, @Email, @DateCreated, @ConfirmKey)"
 		strQueryID = "SELECT @@IDENTITY AS LastID"
 
 		'Set Connect Component
@@ -110,9 +114,10 @@ Public Class AddUser
 		Dim objCmdSelectID As OleDbCommand = New OleDbCommand(strQueryID, objConnection)
 		objCmdInsert.Parameters.Add("@UserName", strUserName)
 		objCmdInsert.Parameters.Add("@ScreenName", strScreenName)
-		objCmdInsert.Parameters.Add("@Password", strPassword)
+		objCmdInsert.Parameters.Add("@Password", HashPassword(strPassword))
 		objCmdInsert.Parameters.Add("@Email", strEmail)
 		objCmdInsert.Parameters.Add("@DateCreated", dtmDateCreated.ToString())
+		objCmdInsert.Parameters.Add("@ConfirmKey", strConfirmKey)
 
 		'Starting the connection process
 		objConnection.Open()

@@ -48,26 +48,32 @@ Public Class ConfirmUser
 		' *********************************************
 		' * setting UserID value of the received
 		' *********************************************
-		Dim intUserID As Integer = Integer.Parse(Request.QueryString("UserID"))
+		' A missing or non-numeric UserID leaves 0, which no user has.
+		Dim intUserID As Integer
+		Integer.TryParse(Request.QueryString("UserID"), intUserID)
 		' *********************************************
 		' * GET CONFIGURATION
 		' *********************************************
 		mstrConString = ConfigurationSettings.AppSettings("conStringFaq")
 
-		ApproveUser(intUserID)
 		Dim strMessage As String
+		If ApproveUser(intUserID, Request.QueryString("Key")) = 0 Then
+			lblMessage.Text = "ユーザー登録を確認できませんでした！"
+			Exit Sub
+		End If
 		strMessage = "Access FAQのユーザー登録完了しました！<br>"
 		strMessage &= "これで新規スレッドの登録およびスレッドの返信入力が可能です.<br>"
 		lblMessage.Text = strMessage
 	End Sub
 
-	Public Function ApproveUser(ByVal intUserID As Integer) As Integer
+	Public Function ApproveUser(ByVal intUserID As Integer, ByVal strConfirmKey As String) As Integer
 		Dim intRowsAffected As Integer
 		Dim strQuery As String
-		strQuery = "UPDATE tblUsers SET [Approved] = True WHERE [UserID] = @UserID"
+		strQuery = "UPDATE tblUsers SET [Approved] = True WHERE [UserID] = @UserID AND [ConfirmKey] = @ConfirmKey"
 		Dim objConnection As OleDbConnection = New OleDbConnection(mstrConString)
 		Dim objCommand As OleDbCommand = New OleDbCommand(strQuery, objConnection)
 		objCommand.Parameters.Add("@UserID", intUserID)
+		objCommand.Parameters.Add("@ConfirmKey", strConfirmKey)
 		objConnection.Open()
 		intRowsAffected = objCommand.ExecuteNonQuery()
 		objConnection.Close()

@@ -11,7 +11,7 @@
 <asp:BoundColumn HeaderText="スレッド" DataField="TotalPosts" />
 <asp:BoundColumn HeaderText="返信" DataField="TotalThreads" />
 <asp:TemplateColumn HeaderText="最新の投稿">
-<ItemTemplate><%# GetLastPost(DataBinder.Eval(Container.DataItem, "LastPostID")) %></ItemTemplate>
+<ItemTemplate><%# Server.HtmlEncode(GetLastPost(DataBinder.Eval(Container.DataItem, "LastPostID"))) %></ItemTemplate>
 </asp:TemplateColumn>
 </Columns>
 </asp:DataGrid>

@@ -49,6 +49,7 @@ Public Class DisplayFaqs
 		strQuery = "SELECT [FaqID], [Name], TotalPosts, TotalThreads, LastPostID FROM tblFaqs ORDER BY [SortOrder]"
 		DataGrid1.DataSource = CreateDataReader(strQuery)
 		DataGrid1.DataBind()
+		CType(DataGrid1.DataSource, OleDbDataReader).Close()
 	End Sub
 
 	Public Function GetLastPost(ByVal intPostID As Integer) As String

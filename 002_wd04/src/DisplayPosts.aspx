@@ -9,13 +9,15 @@
 <asp:DataGrid id="DataGrid1" runat="server" AutoGenerateColumns="False">
 <Columns>
 <asp:TemplateColumn HeaderText="件名">
-<ItemTemplate><a href='<%# GetUrl(DataBinder.Eval(Container.DataItem, "PostID")) %>'><%# DataBinder.Eval(Container.DataItem, "Subject") %></a></ItemTemplate>
+<ItemTemplate><a href='<%# GetUrl(DataBinder.Eval(Container.DataItem, "PostID")) %>'><%# Server.HtmlEncode(DataBinder.Eval(Container.DataItem, "Subject")) %></a></ItemTemplate>
 </asp:TemplateColumn>
-<asp:BoundColumn HeaderText="投稿者" DataField="ScreenName" />
+<asp:TemplateColumn HeaderText="投稿者">
+<ItemTemplate><%# Server.HtmlEncode(DataBinder.Eval(Container.DataItem, "ScreenName")) %></ItemTemplate>
+</asp:TemplateColumn>
 <asp:BoundColumn HeaderText="返信" DataField="TotalReplies" />
 <asp:BoundColumn HeaderText="閲覧" DataField="TotalViews" />
 <asp:TemplateColumn HeaderText="最新の返信">
-<ItemTemplate><%# GetLastThread(DataBinder.Eval(Container.DataItem, "LastThreadID")) %></ItemTemplate>
+<ItemTemplate><%# Server.HtmlEncode(GetLastThread(DataBinder.Eval(Container.DataItem, "LastThreadID"))) %></ItemTemplate>
 </asp:TemplateColumn>
 </Columns>
 </asp:DataGrid>

@@ -83,6 +83,7 @@ Public Class DisplayThreads
 
         DataGrid1.DataSource = ReadThreadsByPostID(strQuery, mintPostID)
         DataGrid1.DataBind()
+        CType(DataGrid1.DataSource, OleDbDataReader).Close()
 
     End Sub
     ''' <summary>

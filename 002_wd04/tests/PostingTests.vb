@@ -23,7 +23,7 @@ Public Class PostingTests
         Dim message As String() = ReadingTests.Messages(GetPage("DisplayThreads.aspx?faqid=3&postid=" & topic.PostID))(0)
         Dim strForm As String = GetPage(String.Format("AddReply.aspx?FaqID=3&PostID={0}&ThreadID={1}", topic.PostID, message(4)))
         Assert.Contains("value=""RE: " & topic.Subject & """", strForm)
-        Assert.Contains("<span id=""lblBody"">" & topic.Subject & " の本文</span>", strForm)
+        Assert.Contains("<span id=""lblBody"">" & topic.Subject & " の本文 1&lt;2 &amp; 3</span>", strForm)
         Dim intReplies As Integer = CInt(Category(3).Groups(2).Value)
         Dim result As (Url As String, Html As String) = ReadingTests.Reply(topic.Email, message)
         Assert.Equal(Root & "DisplayThreads.aspx?faqid=3&postid=" & topic.PostID, result.Url)
@@ -40,7 +40,7 @@ Public Class PostingTests
         Dim strEmail As String = NewUser(blnConfirm)
         Dim threads As Object = Scalar("SELECT Count(*) FROM tblThreads")
         Assert.Contains(strPostMessage, PostTopic(2, strEmail, strPassword, "拒否").Html)
-        Assert.Contains(strReplyMessage, Submit("AddReply.aspx?FaqID=2&PostID=1&ThreadID=1", "btnPost", "txtEmail", strEmail, "txtPassword", strPassword, "ftbMessage", "拒否").Html)
+        Assert.Contains(strReplyMessage, Submit("AddReply.aspx?FaqID=2&PostID=1&ThreadID=1", "btnPost", "txtEmail", strEmail, "txtPassword", strPassword, "txtSubject", "拒否", "ftbMessage", "拒否").Html)
         Assert.Equal(threads, Scalar("SELECT Count(*) FROM tblThreads"))
     End Sub
 

@@ -44,6 +44,7 @@ Public Class ReadingTests
         Dim intViews As Integer = CInt(Topics(5).First(Function(t) t(0) = topic.PostID)(4))
         Dim strHtml As String = GetPage(strPage)
         Assert.Contains("<h2>" & topic.Subject & "</h2>", strHtml)
+        Assert.Contains(topic.Subject & " の本文 1&lt;2 &amp; 3<br>", strHtml)
         Dim rows As List(Of String()) = Messages(strHtml)
         Assert.Equal({topic.Subject, "RE: " & topic.Subject}, rows.Select(Function(r) r(1)))
         For Each r As String() In rows

@@ -49,7 +49,7 @@ Public Module Site
     ' The link in the last registration mail sent to an address.
     Public Function MailedLink(ByVal strEmail As String) As String
         Dim mail As String = IO.File.ReadAllText(Folder & "/run/mail.log").Split({"MESSAGE FOLLOWS"}, StringSplitOptions.None).Last(Function(m) m.Contains("To: <" & strEmail & ">"))
-        Return Regex.Match(mail, "http://\S+ConfirmUser\.aspx\?UserID=\d+").Value
+        Return Regex.Match(mail, "http://\S+ConfirmUser\.aspx\?UserID=\d+&Key=\w+").Value
     End Function
 
     Public Function Register(ByVal strHandleName As String, ByVal strEmail As String) As String
@@ -65,7 +65,7 @@ Public Module Site
     End Function
 
     Public Function PostTopic(ByVal intFaqID As Integer, ByVal strEmail As String, ByVal strPassword As String, ByVal strSubject As String) As (Url As String, Html As String)
-        Return Submit("AddPost.aspx?faqid=" & intFaqID, "btnPost", "txtEmail", strEmail, "txtPassword", strPassword, "txtSubject", strSubject, "ftbMessage", strSubject & " の本文")
+        Return Submit("AddPost.aspx?faqid=" & intFaqID, "btnPost", "txtEmail", strEmail, "txtPassword", strPassword, "txtSubject", strSubject, "ftbMessage", strSubject & " の本文 1<2 & 3")
     End Function
 
 End Module

@@ -34,6 +34,7 @@ CREATE TABLE tblUsers (
   Email TEXT,
   DateCreated TEXT,
   Approved BOOLEAN DEFAULT 0,
+  ConfirmKey TEXT,
   TotalPosts INTEGER DEFAULT 0,
   LastLogin TEXT,
   LastActivity TEXT
