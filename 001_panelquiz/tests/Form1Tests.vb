@@ -100,10 +100,12 @@ Public Class Form1Tests
             Assert.Empty(PixelsOtherThan(shot, Function(x, y) If(piece.Contains(x, y), photo.GetPixel(x, y), Color.Black)))
             WaitFor(f, "2")
             ' Over many ticks each of the 20 pieces comes up, the last one too.
+            Dim tick As MethodInfo = GetType(panelquiz.Form1).GetMethod("Timer1_Tick", BindingFlags.NonPublic Or BindingFlags.Instance)
+            Dim pos As FieldInfo = GetType(panelquiz.Form1).GetField("pos", BindingFlags.NonPublic Or BindingFlags.Instance)
             Dim shown As New HashSet(Of Object)
             For i As Integer = 1 To 500
-                GetType(panelquiz.Form1).GetMethod("Timer1_Tick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {f, EventArgs.Empty})
-                shown.Add(GetType(panelquiz.Form1).GetField("pos", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f))
+                tick.Invoke(f, {f, EventArgs.Empty})
+                shown.Add(pos.GetValue(f))
             Next
             Assert.Equal(20, shown.Count)
         End Using
