@@ -81,22 +81,13 @@ Public Class AddPost
 
 		Dim strEmail As String = txtEmail.Text
 		Dim strPassword As String = txtPassword.Text
-		Dim strPost As String = String.Empty
-		Dim strThread As String = String.Empty
-		Dim strLastPostDate As String = String.Empty
-		Dim strLastThreadDate As String = String.Empty
-		Dim strSearchKey As String = String.Empty
-		Dim strReturnCode As String = String.Empty
 		Dim intPostID As Integer = 0
-		Dim intLastThreadNumber As Integer = 0
 		Dim intUserID As Integer = 0
-		Dim intTotalPosts As Integer = 0
 		Dim intLastThreadID As Integer = 0
 		Dim dtmLastPostDate As DateTime
 		Dim dtmLastThreadDate As DateTime
 		Dim dtmLastLogin As DateTime
 		Dim dtmLastActivity As DateTime
-		Dim visitorIPAddress As String
 
 
 		'Get password from tblUsers based on email
